@@ -11,4 +11,16 @@ Partial Class Application
     End Property
 End Class
 
+Namespace My
+    ' My.Application is the running WPF Application.
+    <Global.Microsoft.VisualBasic.HideModuleName()>
+    Module MyWpfExtension
+        Friend ReadOnly Property Application() As Application
+            Get
+                Return CType(Global.System.Windows.Application.Current, Application)
+            End Get
+        End Property
+    End Module
+End Namespace
+
 #End If

@@ -188,4 +188,13 @@ End Class
          MyBase.New()
          Me._processName = processName
      End Sub
+
+     Public Overrides ReadOnly Property BaseDirectoryName As String
+         Get
+             If Me._baseDirectoryName Is Nothing Then
+                 Me._baseDirectoryName = GetBaseDirectoryName(Me._processName)
+             End If
+             Return Me._baseDirectoryName
+         End Get
+     End Property
  End Class
