@@ -6,10 +6,8 @@ Imports SolbeLia.Interfaces.Application
 ''' </summary>
 Public Class Profile
 
-    Private ReadOnly _services As IServiceContainer
-
+    ' The lists are handed their services again by Synchronize, so none is kept here.
     Public Sub New(services As IServiceContainer)
-        Me._services = services
     End Sub
 
     Public ReadOnly Property Root As New ProfileRoot()
