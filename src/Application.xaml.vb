@@ -10,7 +10,7 @@ Class Application
     Implements IServiceContainer
 
     Private Shared _assemblies As New ConcurrentDictionary(Of String, Assembly)()
-    Private Shared _resolveLevel As Integer = 0
+    <ThreadStatic> Private Shared _resolveLevel As Integer = 0
     Private _dataCacheSource As DataCacheSource
 
     Private Sub Application_Exit(sender As Object, e As ExitEventArgs) Handles Me.Exit
@@ -103,10 +103,10 @@ Class Application
                 Dim FilePath = String.Format("{0}\{1}.dll", parentDirectory.FullName, assemblyToResolve.Name)
                 If (File.Exists(FilePath)) Then
                     Console.WriteLine("-- Loading assembly: " + assemblyToResolve.Name)
-                    ' The update function keeps the cached value, so the first result stored for a
-                    ' name is reused by later requests. That includes a Nothing stored by a nested
-                    ' call.
-                    Application._assemblies.AddOrUpdate(assemblyToResolve.Name, Function(an) Assembly.LoadFile(FilePath), Function(an, a1) a1)
+                    ' The update function keeps the cached assembly, so the first one stored for a
+                    ' name is reused by later requests. A Nothing stored by a nested call is loaded
+                    ' again.
+                    Application._assemblies.AddOrUpdate(assemblyToResolve.Name, Function(an) Assembly.LoadFile(FilePath), Function(an, a1) If(a1, Assembly.LoadFile(FilePath)))
                 Else
                     Console.WriteLine(String.Format("-- File not found: {0}", FilePath))
 
@@ -115,7 +115,7 @@ Class Application
                         Console.WriteLine("-- Loading assembly from GAC: " + assemblyToResolve.Name)
                         ' Loads by simple name only. If loading throws, no entry is added, so the
                         ' name is reported as not found.
-                        Application._assemblies.AddOrUpdate(assemblyToResolve.Name, Function(an As String) Assembly.Load(an), Function(an, a1) a1)
+                        Application._assemblies.AddOrUpdate(assemblyToResolve.Name, Function(an As String) Assembly.Load(an), Function(an, a1) If(a1, Assembly.Load(an)))
                     Catch f As Exception
                         Console.WriteLine("-- Failed to load assembly: " + f.Message)
                     End Try
@@ -149,9 +149,8 @@ Class Application
         syncProfile.Load(profilePath)
 
         Using cancellationTokenSource As New System.Threading.CancellationTokenSource()
-            ' Errors from Synchronize are shown in a message box and not rethrown. The run still
-            ' prints the success message and exits with 0, so only construction and Load failures
-            ' give code 3.
+            ' Errors from Synchronize are shown in a message box, then rethrown, so the run exits
+            ' with code 3.
             Try
                 syncProfile.Root.Lists.Synchronize(cancellationTokenSource.Token, Me, Sub(list)
                                                                                           Console.WriteLine("Synchronizing list " + list.Name + "...")
@@ -160,6 +159,7 @@ Class Application
                                                                                                End Sub, ListSynchronizationMode.Full)
             Catch ex As Exception
                 MessageBox.Show(ex.Message)
+                Throw
             End Try
         End Using
         Console.WriteLine("Successfully synchronized lists.")
