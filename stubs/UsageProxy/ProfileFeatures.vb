@@ -1,6 +1,6 @@
-' A stand-in for the usage-recording service, which can't be had here. It keeps what it is
-' given and writes one line through WriteToLog as a session begins and ends; it records
-' nothing anywhere else and writes no registry.
+' A stand-in for the usage-recording service, which can't be had here. It writes one line
+' through WriteToLog as a session begins and ends; it records nothing anywhere else and
+' writes no registry.
 Imports Microsoft.VisualBasic.ApplicationServices
 
 Public Class ProfileFeatures
@@ -19,12 +19,10 @@ Public Class ProfileFeatures
     Public Class UsageRecorder
 
         Public Shared WriteToLog As Action(Of String)
-        Private Shared _registryKey As String
-        Private Shared _info As AssemblyInfo
 
+        ' The registry key and the assembly's info would tell the real service where to record;
+        ' this stand-in records nowhere, so it keeps neither.
         Public Shared Sub Initialize(registryKey As String, info As AssemblyInfo)
-            _registryKey = registryKey
-            _info = info
         End Sub
     End Class
 End Class
