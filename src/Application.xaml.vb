@@ -145,7 +145,7 @@ Class Application
         ' Set before the profile is built, because GetService hands this instance to the profile
         ' and to Synchronize.
         Me._dataCacheSource = New ListSynchronizerDataCacheSource(processName)
-        Dim syncProfile As New Profile(CType(Me, IServiceContainer))
+        Dim syncProfile As New Profile(Me)
         syncProfile.Load(profilePath)
 
         Using cancellationTokenSource As New System.Threading.CancellationTokenSource()
